@@ -672,6 +672,7 @@ Public Class frmMain
             .BackColor = panelBlue
             .ForeColor = Color.White
             .SizingGrip = True
+            .ShowItemToolTips = True
             .Padding = New Padding(8, 0, 8, 0)
             .RenderMode = ToolStripRenderMode.System
         End With
