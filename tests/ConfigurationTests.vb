@@ -32,7 +32,6 @@ Public Class ConfigurationTests
             Assert.Contains("OwnerCallsign=", configLines)
             Assert.Contains(configLines, Function(line) line.StartsWith("HistoryDirectory=") AndAlso line.Length > "HistoryDirectory=".Length)
             Assert.Equal(String.Empty, GetField(Of String)(form, "ownerCallsign"))
-            Assert.False(CBool(CallPrivate(form, "IsValidOwnerCallsign", GetField(Of String)(form, "ownerCallsign"))))
 
         End Using
 

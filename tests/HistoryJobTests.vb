@@ -32,13 +32,14 @@ Public Class HistoryJobTests
 
             Assert.Equal("History ready. ALL_HISTORY.TXT rebuilt successfully.", StatusLabel(form, "tslStatus").Text)
             Assert.Equal("3 files | 4 unique | 1 duplicates | 2023-01-01 to 2024-03-15", StatusLabel(form, "tslHistoryStats").Text)
-            Assert.Equal(Lines("Source files examined: 3",
-                               "Source records read: 6",
-                               "Records excluded (owner callsign absent): 1",
-                               "Duplicate records removed: 1",
-                               "Unique records written: 4",
-                               "Earliest record: 2023-01-01 00:00:00",
-                               "Latest record: 2024-03-15 12:31:00").TrimEnd(),
+            Assert.Equal(String.Join(Environment.NewLine,
+                                     "Source files examined: 3",
+                                     "Source records read: 6",
+                                     "Records excluded (owner callsign absent): 1",
+                                     "Duplicate records removed: 1",
+                                     "Unique records written: 4",
+                                     "Earliest record: 2023-01-01 00:00:00",
+                                     "Latest record: 2024-03-15 12:31:00"),
                          StatusLabel(form, "tslHistoryStats").ToolTipText)
             Assert.True(FindControl(Of StatusStrip)(form, "stsMain").ShowItemToolTips)
             Assert.True(FindControl(Of Button)(form, "btnSearch").Enabled)
