@@ -1473,11 +1473,11 @@ Public Class frmMain
             Return String.Empty
         End If
 
-        Dim drdtText As String = "undated"
+        Dim dateRangeText As String = "undated"
 
         If result.HasDatedRecords Then
 
-            drdtText =
+            dateRangeText =
                 result.EarliestRecord.ToString("yyyy-MM-dd") & " to " &
                 result.LatestRecord.ToString("yyyy-MM-dd")
 
@@ -1491,7 +1491,7 @@ Public Class frmMain
                " unique | " &
                result.DuplicateRecordsRemoved.ToString("N0") &
                " duplicates | " &
-               drdtText
+               dateRangeText
 
     End Function
 
