@@ -1580,7 +1580,7 @@ Public Class frmMain
         For Each line As String In lines
 
             Dim formattedLine As String = FormatHistoryTimestamp(line)
-            Dim lineColor As Color = System.Drawing.Color.White
+            Dim lineColor As Color = Color.White
 
             ' Rx is tested first, so a line containing both " Rx " and " Tx " is shown green.
             If IsReceiveLine(line) Then
