@@ -150,7 +150,7 @@ Public Class HistoryJobTests
         Dim sourceLines As New List(Of String)()
 
         For index As Integer = 1 To 20000
-            sourceLines.Add("240315_" & (index Mod 240000).ToString("000000") & "  14.074 Rx FT8 W1AW K" & index.ToString() & "ABC")
+            sourceLines.Add("240315_" & index.ToString("000000") & "  14.074 Rx FT8 W1AW K" & index.ToString() & "ABC")
         Next
 
         Dim historyDirectory As String = NewHistoryDirectory("ALL.TXT", Lines(sourceLines.ToArray()))
